@@ -180,6 +180,17 @@ Public Class frmMain
         End If
     End Function
 
+    Public Sub GetBootloaderVersion()
+        Dim cmd() As Byte
+        BootloaderVersion = 0
+        CommsSendFlashPacket(&H0, New Byte(-1) {})
+        cmd = CommsGetFlashPacket(1000)
+        If (cmd.Length > 5) AndAlso (cmd(0) = &H81) Then
+            BootloaderVersion = cmd(2) * &H100 + cmd(1)
+            BootAddress = cmd(5) * &H10000 + cmd(4) * &H100 + cmd(3)
+        End If
+    End Sub
+
     Public Function BootloaderConnect() As Boolean
         Try
             ShowStatus("Resetting")

@@ -203,6 +203,29 @@ Module puComms
         Return (New Byte() {})
     End Function
 
+    ''' <summary>
+    ''' Sends a bootloader command as a record of type Cmd at address 0.
+    ''' </summary>
+    Public Sub CommsSendFlashPacket(ByVal Cmd As Byte, ByVal Data() As Byte)
+        CommsTxRecord(Cmd, 0, Data)
+    End Sub
+
+    ''' <summary>
+    ''' Waits up to Timeout milliseconds for an answer to start, then reads its record. The first
+    ''' byte is the answer code. Nothing in time, or a failed check, returns an empty array.
+    ''' </summary>
+    Public Function CommsGetFlashPacket(ByVal Timeout As Integer) As Byte()
+        Dim StartTime As Date = Now
+
+        While CommsRxReady() = 0
+            If Now.Subtract(StartTime).TotalMilliseconds >= Timeout Then
+                Return (New Byte() {})
+            End If
+        End While
+
+        Return CommsRxRecord()
+    End Function
+
     Public Sub FindPrime()
 
     End Sub
