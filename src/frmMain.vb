@@ -225,13 +225,13 @@ Public Class frmMain
         End Try
     End Function
 
-    Private Sub UpdateFirmwareToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub UpdateFirmwareToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles UpdateFirmwareToolStripMenuItem.Click
         If BootloaderConnect() Then
             With New OpenFileDialog()
                 If .ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
                     puComms.CommsPort.BaudRate = 250000
 
-                    If (ErasePic() > 0) Then
+                    If (ReadHexFile(New StreamReader(.FileName)) > 0) AndAlso (ErasePic() > 0) Then
                         If Not (ProgramPic() = 0) Then
                             Close()
                             Exit Sub
