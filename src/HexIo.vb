@@ -57,7 +57,7 @@ Module HexIo
 
                             ' Bytes below LowAddr still widen CodeMin and CodeMax but are not
                             ' stored.
-                            If PageAddr >= LowAddr Then
+                            If FullAddr >= LowAddr Then
                                 CodeBuffer(PageAddress * &H10000 + PageAddr) = Val("&H" & InputBuffer.Substring(InputCnt * 2 + 9, 2))
                             End If
                         ElseIf PageAddress = &H20 Then

@@ -6,8 +6,8 @@ Public Class HexIoTests
         Assert.That(New frmMain().CrcCalc(data, &HFFFF, 0, 9), [Is].EqualTo(&H29B1))
     End Sub
 
-    Private Shared Function Read(ByVal Hex As String) As Integer
-        Return ReadHexFile(New StreamReader(New MemoryStream(Text.Encoding.ASCII.GetBytes(Hex))))
+    Private Shared Function Read(ByVal Hex As String, Optional ByVal LowAddr As UInt32 = 0) As Integer
+        Return ReadHexFile(New StreamReader(New MemoryStream(Text.Encoding.ASCII.GetBytes(Hex))), LowAddr)
     End Function
 
     <Test>
@@ -32,6 +32,13 @@ Public Class HexIoTests
         Assert.That(ConfigBytes(5), [Is].EqualTo(&HCC))
         Assert.That(CodeMin, [Is].EqualTo(&H10))
         Assert.That(CodeMax, [Is].EqualTo(&H10002))
+    End Sub
+
+    <Test>
+    Public Sub ReadHexFileStoresOnlyFullAddressesFromLowAddrUp()
+        Read(":01000200AA53" & vbLf & ":020000040001F9" & vbLf & ":01000200AA53" & vbLf, &H1000)
+        Assert.That(CodeBuffer(2), [Is].EqualTo(&HFF))
+        Assert.That(CodeBuffer(&H10002), [Is].EqualTo(&HAA))
     End Sub
 
     <Test>
