@@ -64,7 +64,7 @@ Module puComms
                 StartTime = Now
 
                 ' Waits up to 5 seconds for a byte, then throws "Rx Timeout" to the caller. With
-                ' no open port it returns 0 at once.
+                ' no open port it throws "Port closed" at once.
                 While CommsPort.BytesToRead = 0
                     Dim CurTime As Date
                     Dim Diff As TimeSpan
@@ -80,6 +80,8 @@ Module puComms
             Catch ex As Exception
                 Throw (ex)
             End Try
+        Else
+            Throw New Exception("Port closed")
         End If
 
         Return CByte(RetVal)
@@ -175,7 +177,8 @@ Module puComms
         Dim RetCheck As Integer
 
         Try
-            ' Skips bytes until a raw 42 frame start. Only the receive timeout ends this wait.
+            ' Skips bytes until a raw 42 frame start. Only the receive timeout or a closed port ends
+            ' this wait.
             While RecType <> 42
                 RecType = CommsRxByte()
             End While

@@ -30,6 +30,12 @@ Public Class SerialLinkTests
         Assert.That(New frmMain().GetVersion(), [Is].EqualTo(&H2105))
     End Sub
 
+    <Test, Timeout(10000)>
+    Public Sub GetVersionIsZeroWithNoOpenPort()
+        CommsClose()
+        Assert.That(New frmMain().GetVersion(), [Is].EqualTo(0))
+    End Sub
+
     <Test>
     Public Sub GetBootloaderVersionReadsVersionAndBootAddress()
         StartUnit("none")
