@@ -386,7 +386,7 @@ Public Class frmMain
     End Sub
 
     Private Sub cbVersion_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cbVersion.SelectedIndexChanged
-        If (MsgBox("Are you sure you want to download?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes) Then
+        If (cbVersion.SelectedIndex >= 0) AndAlso (MsgBox("Are you sure you want to download?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes) Then
             Dim Filename As String
             Filename = Versions(cbVersion.SelectedIndex) & ".hex"
 

@@ -50,6 +50,14 @@ Public Class ServerTests
     End Sub
 
     <Test>
+    Public Sub OnlyAChosenVersionAsksToDownload()
+        Dim form As New frmMain()
+        form.cbVersion.Items.Add("Prime2 V1.06")
+        Assert.That(StandIn.DismissingDialogs(Sub() form.cbVersion.SelectedIndex = 0), [Is].EqualTo(1))
+        Assert.That(StandIn.DismissingDialogs(Sub() form.cbVersion.SelectedIndex = -1), [Is].EqualTo(0))
+    End Sub
+
+    <Test>
     Public Sub ReadHexFileFromServerFillsTheCodeBuffer()
         Assert.That(New frmMain().ReadHexFileFromServer("Prime2_2104.hex"), [Is].EqualTo(1))
         Assert.That(CodeBuffer(&H40), [Is].EqualTo(Asc("V")))

@@ -45,18 +45,21 @@ Friend Class StandIn
         End While
     End Sub
 
-    ''' <summary>Closes every modal dialog that opens while Action runs, as a user answering it.</summary>
-    Public Shared Sub DismissingDialogs(ByVal Action As Action)
+    ''' <summary>Closes every modal dialog that opens while Action runs, as a user answering it, and
+    ''' returns how many it closed.</summary>
+    Public Shared Function DismissingDialogs(ByVal Action As Action) As Integer
+        Dim closed As New List(Of Form)
         Dim t As New Timer With {.Interval = 200}
         AddHandler t.Tick, Sub()
                                For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                                   If f.Modal Then f.Close()
+                                   If f.Modal AndAlso Not closed.Contains(f) Then f.Close() : closed.Add(f)
                                Next
                            End Sub
         t.Start()
         Action()
         t.Dispose()
-    End Sub
+        Return closed.Count
+    End Function
 
     Private Shared Function FindStubs() As String
         Dim d As New DirectoryInfo(TestContext.CurrentContext.TestDirectory)
