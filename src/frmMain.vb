@@ -150,7 +150,7 @@ Public Class frmMain
                         packetCount = packetCount - 1
                     Loop While ((packetCount > 0) AndAlso ((cbuf.Length = 0) OrElse Not ((cbuf(0) = &HA1) OrElse (cbuf(0) = &HA2))))
 
-                    If (packetCount = 0) OrElse (cbuf(0) = &HA2) Then
+                    If (cbuf.Length = 0) OrElse (cbuf(0) <> &HA1) Then
                         MsgBox("Programming failed at " + Format(i, "X"))
                         ShowStatus("Ready")
                         Return (-2)
@@ -232,7 +232,7 @@ Public Class frmMain
                     puComms.CommsPort.BaudRate = 250000
 
                     If (ReadHexFile(New StreamReader(.FileName)) > 0) AndAlso (ErasePic() > 0) Then
-                        If Not (ProgramPic() = 0) Then
+                        If (ProgramPic() > 0) Then
                             Close()
                             Exit Sub
                         End If
@@ -392,7 +392,7 @@ Public Class frmMain
 
             ShowStatus("Reading firmware")
             If (ReadHexFileFromServer(Filename) > 0) Then
-                If (BootloaderConnect()) AndAlso (ErasePic() > 0) AndAlso (ProgramPic() <> 0) Then
+                If (BootloaderConnect()) AndAlso (ErasePic() > 0) AndAlso (ProgramPic() > 0) Then
                     Close()
                     Exit Sub
                 End If
