@@ -74,11 +74,9 @@ Public Class frmMain
     Public Function ErasePic() As Integer
         Dim cbuf() As Byte
         Dim fbuf() As Byte
-        Dim count As Integer
         Dim t0 As Date
         t0 = Now
 
-        count = 0
         ReDim fbuf(3)
         fbuf(0) = Asc("P")
         fbuf(1) = Asc("R")
@@ -110,7 +108,6 @@ Public Class frmMain
         Dim i As Integer
         Dim j As Integer
         Dim packetCount As Integer
-        Dim startAddress As Integer
         Dim fbuf(70) As Byte
         Dim cbuf() As Byte
         Dim content As Boolean
@@ -174,12 +171,10 @@ Public Class frmMain
         CommsTxRecord(1, 0, Nothing)
         cmd = CommsRxRecord()
         If (cmd.Length > 0) Then
-            Dim i As Integer
-            i = 3
             Dim Ver As UShort
             Ver = cmd(2)
             Ver = Ver << 8
-            Ver += CUShort(cmd(1))
+            Ver += cmd(1)
             GetVersion = Ver
         End If
     End Function
